@@ -7,7 +7,7 @@ Imports System.Globalization
 Imports System.Text.RegularExpressions
 Imports System.Data.SqlClient
 
-Class passwords_auditing_default
+Public Class passwords_auditing_default
     Inherits System.Web.UI.Page
     Implements System.Web.SessionState.IRequiresSessionState
 
@@ -205,6 +205,8 @@ Class passwords_auditing_default
     End Sub
 
     Protected Sub RadGrid1_ItemCommand(ByVal source As Object, ByVal e As Telerik.Web.UI.GridCommandEventArgs) Handles RadGrid1.ItemCommand
+        If e.CommandName = RadGrid.FilterCommandName Then SaveGridFilterState()
+
         If e.CommandName = "ViewPasswordFromAuditing" Then
             ' CommandArgument must hold the password ID, then "¿", then the list ID. Both go into
             ' session for the popup page to read.

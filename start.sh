@@ -1,0 +1,10 @@
+#!/usr/bin/env bash
+# Builds the page, creates its database from the schema when missing, and serves it at
+# http://127.0.0.1:8080/default.aspx: Mono's FastCGI server for src/ behind nginx.
+set -e
+cd "$(dirname "$0")"
+dotnet build -nologo -v q src/App.vbproj
+[ -f src/App_Data/auditing.db ] || sqlite3 src/App_Data/auditing.db < src/App_Data/schema.sql
+fastcgi-mono-server4 /applications=/:"$PWD/src" /socket=tcp:127.0.0.1:9123 &
+trap "kill $!" EXIT
+nginx -c "$PWD/nginx.conf"
