@@ -1,6 +1,5 @@
 #!/usr/bin/env bash
-# Builds the page, creates its database from the schema when missing, and serves it at
-# http://127.0.0.1:8080/default.aspx: Mono's FastCGI server for src/ behind nginx.
+# Builds the page, makes its database if missing, and serves it at http://127.0.0.1:8080/default.aspx.
 set -e
 cd "$(dirname "$0")"
 dotnet build -nologo -v q src/App.vbproj

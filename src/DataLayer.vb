@@ -1,8 +1,7 @@
 Namespace Passwordstate
 
     Public Module Common
-        ' Runs the SQL on the database that web.config's "Auditing" connection string names, with the values
-        ' as @p0, @p1, ... (Nothing as ""), and returns its rows.
+        ' Runs the SQL with the values as @p0, @p1, ... (Nothing as "") and returns its rows.
         Friend Function Execute(sql As String, ParamArray values As Object()) As DataTable
             Using connection As New SqliteConnection(ConfigurationManager.ConnectionStrings("Auditing").ConnectionString), command As New SqliteCommand(sql, connection)
                 For i = 0 To values.Length - 1
@@ -61,8 +60,8 @@ Namespace Passwordstate
     End Module
 
     Public Module Audit
-        ' Newest first, from the archive when archived is "True". Each other argument but "" or Nothing narrows
-        ' the rows; the dates (yyyyMMdd) take in the whole of their days. Site "0" is the internal site.
+        ' Newest first, from the archive when archived is "True"; each other argument but "" or Nothing narrows
+        ' the rows. The dates (yyyyMMdd) take in whole days; site "0" is the internal site.
         Public Function QueryAuditing(passwordListID As String, passwordID As String, activityType As String, beginDate As String, endDate As String, auditArea As String, platform As String, instance As String, maxRecords As String, siteID As String, archived As String) As DataTable
             Dim dayStart = Function(day As String, offset As Integer) If(day = "", "", Date.ParseExact(day, "yyyyMMdd", CultureInfo.InvariantCulture).AddDays(offset).ToString("yyyy-MM-dd"))
             Return Execute("SELECT a.AuditDate, a.UserID, l.PasswordList, a.ActivityType, a.Description, a.Platform, a.Instance, IFNULL(s.SiteLocation, 'Internal') AS SiteLocation, a.PasswordID, a.PasswordListID FROM " &

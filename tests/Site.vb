@@ -55,7 +55,7 @@ Public Class SiteFixture
     End Sub
 End Class
 
-' Keeps the session cookie and posts the page back with its hidden fields and the fields given.
+' Keeps the session cookie; posts the page's hidden fields and the fields given.
 Public Class Browser
     Private ReadOnly _client As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer})
     Public Property Response As HttpResponseMessage
@@ -84,7 +84,6 @@ Public Class Browser
         Load(_client.PostAsync(SiteFixture.Url, New FormUrlEncodedContent(form)).Result)
     End Sub
 
-    ' Clicks the link with that text.
     Public Sub Click(text As String)
         Post(Regex.Match(Html, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">" & text & "<").Groups(1).Value)
     End Sub

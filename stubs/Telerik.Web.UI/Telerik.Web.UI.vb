@@ -27,7 +27,6 @@ Namespace Telerik.Web.UI
         End Sub
     End Class
 
-    ' Its items are ListItems.
     Public Class RadComboBox
         Inherits DropDownList
 
@@ -39,6 +38,12 @@ Namespace Telerik.Web.UI
             Dim sorted = Items.Cast(Of ListItem).OrderBy(Function(i) i.Text).ToArray
             Items.Clear()
             Items.AddRange(sorted)
+        End Sub
+
+        ' Mono's DropDownList renders no disabled attribute.
+        Protected Overrides Sub AddAttributesToRender(writer As HtmlTextWriter)
+            If Not Enabled Then writer.AddAttribute(HtmlTextWriterAttribute.Disabled, "disabled")
+            MyBase.AddAttributesToRender(writer)
         End Sub
 
         Protected Overrides Sub OnSelectedIndexChanged(e As EventArgs)
