@@ -241,8 +241,8 @@ Namespace Telerik.Web.UI
             Dim rows = FilteredRows(CType(DataSource, DataTable).DefaultView)
             If AllowPaging AndAlso Not ExportSettings.IgnorePaging Then rows = rows.Skip(PageIndex * PageSize).Take(PageSize).ToList
             Dim exported = Columns.OfType(Of GridColumn).Where(Function(c) c.DataField <> "").ToList
-            Dim text = Function(column As GridColumn, value As Object) If(TypeOf column Is GridBoundColumn AndAlso Not ExportSettings.SuppressColumnDataFormatStrings,
-                String.Format(CType(column, GridBoundColumn).DataFormatString, value), Convert.ToString(value))
+            Dim text = Function(column As GridColumn, value As Object) If(TypeOf column Is GridBoundColumn AndAlso Not ExportSettings.SuppressColumnDataFormatStrings AndAlso
+                CType(column, GridBoundColumn).DataFormatString <> "", String.Format(CType(column, GridBoundColumn).DataFormatString, value), Convert.ToString(value))
             Dim workbook =
                 <?xml version="1.0"?>
                 <Workbook>
