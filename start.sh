@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds the page, makes its database if missing, and serves it at http://127.0.0.1:8080/default.aspx.
+# Builds, makes the database if missing, and serves http://127.0.0.1:8080/default.aspx.
 set -e
 cd "$(dirname "$0")"
 dotnet build -nologo -v q src/App.vbproj

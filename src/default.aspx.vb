@@ -273,7 +273,7 @@ Public Class passwords_auditing_default
             ' same way.
             LoadGridFilterState()
 
-        Catch ex As Exception
+        Catch ex As Exception When Not Integer.TryParse(MaximumRecords.Text, 0)
             RadAjaxManager1.Alert("Please enter an Integer for the Maximum Number of records to return")
         End Try
     End Sub
@@ -316,7 +316,7 @@ Public Class passwords_auditing_default
 
             LoadGridFilterState()
 
-        Catch ex As Exception
+        Catch ex As Exception When Not Integer.TryParse(MaximumRecords.Text, 0)
             RadAjaxManager1.Alert("Please enter an Integer for the Maximum Number of records to return")
         End Try
     End Sub

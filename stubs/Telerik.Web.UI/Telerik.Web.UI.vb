@@ -1,5 +1,5 @@
-' Stand-in for the commercial Telerik.Web.UI suite, which no registry serves: its controls drawn by System.Web's
-' own (GridView, DropDownList, TextBox, panels), with full postbacks in place of AJAX.
+' Stand-in for the commercial Telerik.Web.UI suite, which no registry serves: System.Web's own controls, with
+' full postbacks in place of AJAX.
 Namespace Telerik.Web.UI
 
     Public Class RadScriptManager
