@@ -127,7 +127,7 @@ Public Class passwords_auditing_default
 
         For Each row As DataRow In sites.Rows
             Dim i As New RadComboBoxItem
-            i.Text = (row("SiteLocation")).ToString
+            i.Text = row("SiteLocation").ToString
             i.Value = row("SiteID")
             Me.Sites.Items.Insert(siteCounter, i)
 
@@ -188,7 +188,7 @@ Public Class passwords_auditing_default
         GridActionsComboBox.SelectedValue = "Grid Layout Actions..."
 
         Dim script As String = "displayPopupMessage('Grid Settings Successfully Saved.');"
-        ScriptManager.RegisterStartupScript(Me, Me.GetType, "runJavaScript", script.ToString, True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType, "runJavaScript", script, True)
     End Sub
 
     Protected Sub ExportButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ExportButton.Click
@@ -215,7 +215,7 @@ Public Class passwords_auditing_default
             Session("PasswordListID") = temp(1)
 
             Dim script As String = "top.openPasswordWindow('/passwords/shared/editpassword.aspx?FromAuditing=true', 730, 590);"
-            ScriptManager.RegisterStartupScript(Me, Me.GetType, "OpenWindow", script.ToString, True)
+            ScriptManager.RegisterStartupScript(Me, Me.GetType, "OpenWindow", script, True)
         End If
 
         If e.CommandName = "ViewHistoryFromAuditing" Then
@@ -224,16 +224,15 @@ Public Class passwords_auditing_default
             Session("PasswordListID") = temp(1)
 
             Dim script As String = "top.openPasswordWindow('/passwords/shared/viewhistory.aspx?NavFrom=PasswordsPage', 730, 590);"
-            ScriptManager.RegisterStartupScript(Me, Me.GetType, "OpenWindow", script.ToString, True)
+            ScriptManager.RegisterStartupScript(Me, Me.GetType, "OpenWindow", script, True)
         End If
     End Sub
 
     Protected Sub SearchButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles SearchButton.Click
         Try
-            Dim testInt As Integer
-            ' The parsed value is only a check. The raw text is what reaches the query, and a
+            ' The parse is only a check. The raw text is what reaches the query, and a
             ' parse failure lands in the Catch below.
-            testInt = Int32.Parse(MaximumRecords.Text)
+            Int32.Parse(MaximumRecords.Text)
 
             Dim passwordListID As String = ""
             Dim activityType As String = ""
@@ -280,8 +279,7 @@ Public Class passwords_auditing_default
 
     Protected Sub RadGrid1_NeedDataSource(ByVal source As Object, ByVal e As Telerik.Web.UI.GridNeedDataSourceEventArgs) Handles RadGrid1.NeedDataSource
         Try
-            Dim testInt As Integer
-            testInt = Int32.Parse(MaximumRecords.Text)
+            Int32.Parse(MaximumRecords.Text)
 
             Dim passwordListID As String = ""
             Dim activityType As String = ""
@@ -298,7 +296,7 @@ Public Class passwords_auditing_default
                 endDate = EndDatePicker.SelectedDate.Value.ToString("yyyyMMdd")
             End If
 
-            Dim SqlDataTable As New DataTable
+            Dim SqlDataTable As DataTable
             SqlDataTable = Passwordstate.Audit.QueryAuditing(passwordListID, "", activityType, beginDate, endDate, "Password Lists", Platform.SelectedValue, Instance.SelectedValue, MaximumRecords.Text, Sites.SelectedValue, ArchivedData.SelectedValue)
 
             RadGrid1.DataSource = SqlDataTable
