@@ -142,11 +142,11 @@ Public Class passwords_auditing_default
         siteOption.Selected = True
         Me.Sites.Items.Insert(0, siteOption)
 
-        Dim i2 As New RadComboBoxItem
-        i2.Text = "Internal"
+        Dim internalOption As New RadComboBoxItem
+        internalOption.Text = "Internal"
         ' "Internal" is sent as site ID "0". An empty value means all sites.
-        i2.Value = "0"
-        Me.Sites.Items.Insert(1, i2)
+        internalOption.Value = "0"
+        Me.Sites.Items.Insert(1, internalOption)
 
         Me.Sites.DataBind()
         sites.Dispose()
@@ -164,21 +164,21 @@ Public Class passwords_auditing_default
 #Region "Grid Events"
 
     Protected Sub GridActionsComboBox_SelectedIndexChanged(sender As Object, e As Telerik.Web.UI.RadComboBoxSelectedIndexChangedEventArgs) Handles GridActionsComboBox.SelectedIndexChanged
-        Dim themeV As String = GridActionsComboBox.SelectedValue
+        Dim pageSize As String = GridActionsComboBox.SelectedValue
 
-        Select Case themeV
+        Select Case pageSize
             Case "0"
                 RadGrid1.AllowPaging = False
             Case "Save"
                 ' "Save" keeps the current page size, so the size is saved unchanged. Every value
                 ' other than "0" and "Save" must be a numeric page size.
-                themeV = RadGrid1.PageSize
+                pageSize = RadGrid1.PageSize
             Case Else
                 RadGrid1.AllowPaging = True
-                RadGrid1.PageSize = themeV
+                RadGrid1.PageSize = pageSize
         End Select
 
-        Passwordstate.GridSetting.SaveGridSettings("Auditing", Session("ScreenResolution"), RadGrid1, themeV)
+        Passwordstate.GridSetting.SaveGridSettings("Auditing", Session("ScreenResolution"), RadGrid1, pageSize)
 
         RadGrid1.CurrentPageIndex = 0
         RadGrid1.Rebind()
@@ -210,18 +210,18 @@ Public Class passwords_auditing_default
         If e.CommandName = "ViewPasswordFromAuditing" Then
             ' CommandArgument must hold the password ID, then "¿", then the list ID. Both go into
             ' session for the popup page to read.
-            Dim temp() As String = e.CommandArgument.ToString.Split("¿"c)
-            Session("PasswordID") = temp(0)
-            Session("PasswordListID") = temp(1)
+            Dim ids() As String = e.CommandArgument.ToString.Split("¿"c)
+            Session("PasswordID") = ids(0)
+            Session("PasswordListID") = ids(1)
 
             Dim script As String = "top.openPasswordWindow('/passwords/shared/editpassword.aspx?FromAuditing=true', 730, 590);"
             ScriptManager.RegisterStartupScript(Me, Me.GetType, "OpenWindow", script, True)
         End If
 
         If e.CommandName = "ViewHistoryFromAuditing" Then
-            Dim temp() As String = e.CommandArgument.ToString.Split("¿"c)
-            Session("PasswordID") = temp(0)
-            Session("PasswordListID") = temp(1)
+            Dim ids() As String = e.CommandArgument.ToString.Split("¿"c)
+            Session("PasswordID") = ids(0)
+            Session("PasswordListID") = ids(1)
 
             Dim script As String = "top.openPasswordWindow('/passwords/shared/viewhistory.aspx?NavFrom=PasswordsPage', 730, 590);"
             ScriptManager.RegisterStartupScript(Me, Me.GetType, "OpenWindow", script, True)
