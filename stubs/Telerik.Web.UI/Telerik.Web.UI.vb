@@ -241,8 +241,8 @@ Namespace Telerik.Web.UI
             Dim rows = FilteredRows(CType(DataSource, DataTable).DefaultView)
             If AllowPaging AndAlso Not ExportSettings.IgnorePaging Then rows = rows.Skip(PageIndex * PageSize).Take(PageSize).ToList
             Dim exported = Columns.OfType(Of GridColumn).Where(Function(c) c.DataField <> "").ToList
-            Dim text = Function(column As GridColumn, value As Object) If(TypeOf column Is GridBoundColumn AndAlso Not ExportSettings.SuppressColumnDataFormatStrings AndAlso
-                CType(column, GridBoundColumn).DataFormatString <> "", String.Format(CType(column, GridBoundColumn).DataFormatString, value), Convert.ToString(value))
+            Dim text = Function(column As GridColumn, value As Object) If(TypeOf column Is GridBoundColumn AndAlso Not ExportSettings.SuppressColumnDataFormatStrings,
+                CType(column, GridBoundColumn).Format(value), Convert.ToString(value))
             Dim workbook =
                 <?xml version="1.0"?>
                 <Workbook>
@@ -290,6 +290,11 @@ Namespace Telerik.Web.UI
         Implements GridColumn
 
         Public Property UniqueName As String Implements GridColumn.UniqueName
+
+        ' The value as the cells show it.
+        Friend Function Format(value As Object) As String
+            Return FormatDataValue(value, False)
+        End Function
 
         Public Overrides Property DataField As String Implements GridColumn.DataField
             Get
